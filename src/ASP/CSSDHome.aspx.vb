@@ -7,6 +7,7 @@ Imports System.Web.UI.WebControls
 Namespace ASP
     Public Class cssd_cssdhome_aspx
         Inherits Global.CSSD_CSSDHome
+        Implements System.Web.SessionState.IRequiresSessionState
 
         ''' <summary>
         ''' These shared fields are set once by the first instance and reused by every later
@@ -48,7 +49,7 @@ Namespace ASP
 
         <DebuggerNonUserCode()> Private Sub __BuildControlContent1(ByVal __ctrl As Control)
             Dim parser As IParserAccessor = __ctrl
-            parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(0, 52417, True))
+            parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(246, 3756, True))
         End Sub
 
         <DebuggerNonUserCode()> Private Function __BuildControltxtSelectedDate() As HtmlInputHidden
@@ -201,13 +202,14 @@ Namespace ASP
             Dim selectAll As HtmlInputCheckBox
             Dim grid As DataGrid
             Dim parser As IParserAccessor = __ctrl
-            ' Resource slices are contiguous. 0+52417 gives 52417, then 52417+271 gives 52688,
-            ' 52688+441 gives 53129 and 53129+517 gives 53646. Changing one length shifts every
-            ' later offset.
-            parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(52417, 271, True))
+            ' The string resource is CSSDHome.aspx itself, and each slice is a byte offset and
+            ' length of a literal run in it: 246+3756 is the "head" content, 4102+55 Content2's
+            ' text up to txtSelectedDate's value, 4532+2 and 4743+48 the text around the select-all
+            ' checkbox, and 6539+76 the text after the update panel. Editing the markup moves them.
+            parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(4532, 2, True))
             selectAll = __BuildControlchkSelectAllMachines()
             parser.AddParsedSubObject(selectAll)
-            parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(52688, 441, True))
+            parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(4743, 48, True))
             grid = __BuildControlgrdMachines()
             parser.AddParsedSubObject(grid)
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "                    </div>" & vbCrLf & "                </div>" & vbCrLf & "            "))
@@ -238,7 +240,7 @@ Namespace ASP
         End Sub
 
         Private Sub __RenderContent2(ByVal __w As HtmlTextWriter, ByVal parameterContainer As Control)
-            Me.WriteUTF8ResourceString(__w, 53129, 517, True)
+            Me.WriteUTF8ResourceString(__w, 4102, 55, True)
             ' Invariant culture keeps the day/month/year order and the separators fixed whatever
             ' the thread culture is.
             __w.Write(Date.Today.ToString("dd/MM/yyyy", CType(CultureInfo.InvariantCulture, IFormatProvider)))
@@ -249,7 +251,7 @@ Namespace ASP
             parameterContainer.Controls(0).RenderControl(__w)
             __w.Write(vbCrLf & "        <input type=""hidden"" id=""txtScreenView"" value=""DAY"" />" & vbCrLf & "        <div id=""DoctorsListDiv"" style="""">" & vbCrLf & "        ")
             parameterContainer.Controls(1).RenderControl(__w)
-            Me.WriteUTF8ResourceString(__w, 53646, 5777, True)
+            Me.WriteUTF8ResourceString(__w, 6539, 76, True)
             ' "hh:mm tt" is a 12-hour clock, so 14:05 prints as "02:05 PM". This is the server's
             ' time when the page renders, and it does not advance on the client.
             __w.Write(Date.Now.ToString("hh:mm tt", CType(CultureInfo.InvariantCulture, IFormatProvider)))
