@@ -17,12 +17,12 @@ fi
 dotnet build src/App.vbproj -nologo -v q
 
 cluster=$(pg_lsclusters -h | head -n 1 | awk '{print $1" "$2}')
-pg_ctlcluster $cluster start 2>/dev/null || pg_ctlcluster $cluster status >/dev/null
+pg_ctlcluster $cluster start >/dev/null 2>&1 || pg_ctlcluster $cluster status >/dev/null
 runuser -u postgres -- psql -q -v ON_ERROR_STOP=1 <<'SQL'
 SELECT 'CREATE ROLE cssd LOGIN PASSWORD ''cssd''' WHERE NOT EXISTS (SELECT FROM pg_roles WHERE rolname = 'cssd')\gexec
 SELECT 'CREATE DATABASE cssd OWNER cssd' WHERE NOT EXISTS (SELECT FROM pg_database WHERE datname = 'cssd')\gexec
 SQL
-PGPASSWORD=cssd psql -h 127.0.0.1 -U cssd -d cssd -q -v ON_ERROR_STOP=1 -f src/schema.sql
+PGPASSWORD=cssd PGOPTIONS="-c client_min_messages=warning" psql -h 127.0.0.1 -U cssd -d cssd -q -v ON_ERROR_STOP=1 -f src/schema.sql
 
 mkdir -p run/tmp
 [ -f run/nginx.pid ] && nginx -p "$here/" -c nginx.conf -s stop 2>/dev/null && sleep 1
