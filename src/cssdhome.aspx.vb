@@ -141,7 +141,7 @@ Public Class CSSD_CSSDHome
                                     sEvent &= " UnBlockEvent"
                                 End If
                             End If
-                            _stbScheduleBuilder.AppendLine("<div id='Blk" & nSlot & "_" & drSchedule("MachineCode").ToString() & "' " & sAttributes & " class='" & sEvent & "'  >" & sRightPanel & "<span class='AppTime'>" & dForeach_Time.ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "</span> - " & StrConv(sBlockRemarks, VbStrConv.ProperCase) & " ")
+                            _stbScheduleBuilder.AppendLine("<div id='Blk" & nSlot & "_" & drSchedule("MachineCode").ToString() & "' " & sAttributes & " class='" & sEvent & "'  >" & sRightPanel & "<span class='AppTime'>" & dForeach_Time.ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "</span> - " & System.Web.HttpUtility.HtmlEncode(StrConv(sBlockRemarks, VbStrConv.ProperCase)) & " ")
                             _stbScheduleBuilder.AppendLine("</div>")
                             If nSlotCount > 1 Then
                                 nToken = nToken + nSlotCount
@@ -207,7 +207,7 @@ Public Class CSSD_CSSDHome
                                     If nSlotCount > 1 Then
                                         sAttributes = sAttributes & " style='height:" & nSlotGridHt * nSlotCount - 14 & "px;'"
                                     End If
-                                    sBookingInfo = sBookingInfo & "<span style='color:navy;'  class='AppTime'> Booked By : " & StrConv(sBookedBy, VbStrConv.ProperCase) & "<font color='gray'> | </font> <span id='tobreak'></span><font color='maroon'> Slot : " & dForeach_Time.ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "<font color='green'>" & sProcessStatus & " </font>  </span> "
+                                    sBookingInfo = sBookingInfo & "<span style='color:navy;'  class='AppTime'> Booked By : " & System.Web.HttpUtility.HtmlEncode(StrConv(sBookedBy, VbStrConv.ProperCase)) & "<font color='gray'> | </font> <span id='tobreak'></span><font color='maroon'> Slot : " & dForeach_Time.ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "<font color='green'>" & sProcessStatus & " </font>  </span> "
                                     sAttributes &= " data-mode='AS'"
                                     sAttributes = sAttributes & " data-date='" & _clsGeneral.GetDateString(dDate, "dd/MM/yyyy") & "'"
                                     sAttributes = sAttributes & " data-ecod='" & drSchedule("MachineCode").ToString() & "'"
@@ -394,7 +394,7 @@ Public Class CSSD_CSSDHome
                                 End If
 
 
-                                _stbScheduleBuilder.AppendLine("<div " & sAppointedFor & " class='" & sEvent & "'>" & "<span class='AppTime'>" & dForeach_Time.ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "</span> - " & dr(0)("AB_BlockRemarks"))
+                                _stbScheduleBuilder.AppendLine("<div " & sAppointedFor & " class='" & sEvent & "'>" & "<span class='AppTime'>" & dForeach_Time.ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "</span> - " & System.Web.HttpUtility.HtmlEncode(dr(0)("AB_BlockRemarks")))
                                 _stbScheduleBuilder.AppendLine("</div>")
                                 If nSlotSpan > 1 Then
                                     nDocEvtSlot = nDocEvtSlot + nSlotSpan - 1

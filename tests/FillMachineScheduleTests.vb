@@ -58,6 +58,19 @@ Public Class FillMachineScheduleTests
     End Sub
 
     <Fact>
+    Public Sub RemarksAndBookedByAreShownAsText()
+        Dim sCode As String = Machine("washer text")
+        Schedule(sCode, "H1", NextWeek, "08:00", "09:00", 30)
+        Sql("INSERT INTO machine_block (eq_code, block_date, from_time, to_time, remarks) VALUES (@p0, @p1::date, '08:00', '08:30', 'pressure < 2 bar')", sCode, NextWeek)
+        Sql("INSERT INTO cssd_booking (eq_code, csd_date, csd_starttime, csd_endtime, csc_bookedby) VALUES (@p0, @p1::date, '08:30', '09:00', 'jones & smith')", sCode, NextWeek)
+
+        Dim sMain As String = FillMachineSchedule(SignIn("H1"), Request(DayText(NextWeek), sCode))("MainData")
+
+        Assert.Contains("</span> - Pressure &lt; 2 Bar ", sMain)
+        Assert.Contains("Booked By : Jones &amp; Smith<font", sMain)
+    End Sub
+
+    <Fact>
     Public Sub BookingsProcessStateFollowsTheClock()
         Dim dNow As Date = Date.Now
         Dim dSlot As Date = dNow.Date.AddMinutes(Math.Floor(dNow.TimeOfDay.TotalMinutes / 5) * 5)
