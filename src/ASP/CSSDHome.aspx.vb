@@ -122,7 +122,7 @@ Namespace ASP
             container = CType(target.BindingContainer, DataGridItem)
             ' If EQ_CODE is DBNull or Nothing, Convert.ToString gives an empty string. If the data
             ' item has no EQ_CODE member, Eval throws.
-            target.Value = Convert.ToString(DataBinder.Eval(container, "DataItem.EQ_CODE"), CType(CultureInfo.CurrentCulture, IFormatProvider))
+            target.Value = Convert.ToString(DataBinder.Eval(container, "DataItem.EQ_CODE"), CultureInfo.CurrentCulture)
         End Sub
 
         <DebuggerNonUserCode()> Private Sub __BuildControl__control9(ByVal __ctrl As Control)
@@ -183,7 +183,7 @@ Namespace ASP
             ' the theme.
             grid.ApplyStyleSheetSkin(Me)
             grid.ID = "grdMachines"
-            grid.TabIndex = CShort(1)
+            grid.TabIndex = 1
             grid.CssClass = "grdDetails dataTable"
             CType(grid, IAttributeAccessor).SetAttribute("Style", "margin-top: 10px; border-collapse: collapse; rules: none; width: 100%;" & vbCrLf & "                            outline: none")
             ' Only the three columns added in __BuildControl__control6 are shown, whatever fields
@@ -243,7 +243,7 @@ Namespace ASP
             Me.WriteUTF8ResourceString(__w, 4102, 55, True)
             ' Invariant culture keeps the day/month/year order and the separators fixed whatever
             ' the thread culture is.
-            __w.Write(Date.Today.ToString("dd/MM/yyyy", CType(CultureInfo.InvariantCulture, IFormatProvider)))
+            __w.Write(Date.Today.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture))
             __w.Write("' />" & vbCrLf & "        ")
             ' Controls(0) is the hidden date field because __BuildControlContent2 adds it first,
             ' and Controls(1) is the update panel. Reordering those adds would swap what renders
@@ -254,9 +254,9 @@ Namespace ASP
             Me.WriteUTF8ResourceString(__w, 6539, 76, True)
             ' "hh:mm tt" is a 12-hour clock, so 14:05 prints as "02:05 PM". This is the server's
             ' time when the page renders, and it does not advance on the client.
-            __w.Write(Date.Now.ToString("hh:mm tt", CType(CultureInfo.InvariantCulture, IFormatProvider)))
+            __w.Write(Date.Now.ToString("hh:mm tt", CultureInfo.InvariantCulture))
             __w.Write("</h1>" & vbCrLf & "                    <h1 id=""DateDispDiv"" class=""TimeStyle"">" & vbCrLf & "                        ")
-            __w.Write(Date.Today.ToString("ddd, dd MMM yyyy", CType(CultureInfo.InvariantCulture, IFormatProvider)))
+            __w.Write(Date.Today.ToString("ddd, dd MMM yyyy", CultureInfo.InvariantCulture))
             __w.Write("</h1>" & vbCrLf & "                </div>" & vbCrLf & "    <div id=""AppointmentDiv1"" style=""display: none"">" & vbCrLf & "        <iframe id=""AppointmentDiv"" style=""width: 700px; height: 600px; border: 0px; display: none"">" & vbCrLf & "        </iframe>" & vbCrLf & "    </div>" & vbCrLf)
         End Sub
 
