@@ -67,7 +67,6 @@ Public Class CSSD_CSSDHome
         Dim dSlotEnd As Date
         Dim sSlotDateTime As String
         Dim dSlotStart As Date
-        Dim objToTime As Object
         Dim dBlockToTime As Date
         Dim sBlockRemarks, sRightPanel, sAppNo As String
         Dim dSlotTime As Date
@@ -105,7 +104,6 @@ Public Class CSSD_CSSDHome
                         If nSlot <> 0 Then
                             dForeach_Time = dForeach_Time.AddMinutes(drSchedule("SlotDuation") * nSlotMultiplier)
                         End If
-                        objToTime = drSchedule("ToTime")
                         If dForeach_Time >= drSchedule("ToTime") Then
                             Exit For
                         End If
